@@ -136,7 +136,7 @@ Module common_connection
     ' Key value and Ini path and Specify the section name and Return value
     '****************************************************************************************
     Public Function readIniValue(ByVal iniPath As String, ByVal section As String, ByVal key As String) As String
-        Dim strIniValue As New System.Text.StringBuilder
+        Dim strIniValue As New System.Text.StringBuilder(255)
         strIniValue.Append(Space(255))
         Dim datalen As Integer = strIniValue.Capacity
         If key.ToUpper = "PASSWORD" Then

@@ -6,7 +6,6 @@ Public Class DataLayerTests
     Shared ReadOnly LogFile As String = Path.Combine(Dir, "logs", "notifydatalayer_log.txt")
 
     Shared Sub New()
-        File.Delete(Path.Combine(Dir, Db & ".db"))
         File.Delete(LogFile)
         File.Delete(Path.Combine(Dir, "showAlert.txt"))
         Run(File.ReadAllText(Path.Combine(Dir, "schema.sql")))

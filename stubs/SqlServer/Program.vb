@@ -135,16 +135,18 @@ Module Program
                 con.Open()
                 Using r As Mono.Data.Sqlite.SqliteDataReader = New Mono.Data.Sqlite.SqliteCommand(sql, con).ExecuteReader()
                     Dim rows As Long = Math.Max(r.RecordsAffected, 0)
+                    Dim sizes(r.FieldCount - 1) As Integer
                     If r.FieldCount > 0 Then
                         w.Write(CByte(&H81))
                         w.Write(CShort(r.FieldCount))
                         For i As Integer = 0 To r.FieldCount - 1
                             w.Write(0)
                             w.Write(CShort(9))
-                            If IntSize(r.GetFieldType(i)) = 0 Then
+                            sizes(i) = IntSize(r.GetFieldType(i))
+                            If sizes(i) = 0 Then
                                 w.Write(New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
                             Else
-                                w.Write(New Byte() {&H26, IntSize(r.GetFieldType(i))})
+                                w.Write(New Byte() {&H26, sizes(i)})
                             End If
                             w.Write(CByte(r.GetName(i).Length))
                             w.Write(Text.Encoding.Unicode.GetBytes(r.GetName(i)))
@@ -152,7 +154,7 @@ Module Program
                         While r.Read()
                             w.Write(CByte(&HD1))
                             For i As Integer = 0 To r.FieldCount - 1
-                                Dim size As Integer = IntSize(r.GetFieldType(i))
+                                Dim size As Integer = sizes(i)
                                 If r.IsDBNull(i) Then
                                     w.Write(If(size = 0, New Byte() {&HFF, &HFF}, New Byte() {0}))
                                 ElseIf size = 0 Then

@@ -14,6 +14,7 @@ Module ApplicationProperty
         If Not rs Is Nothing Then
             objAP.IsMarketingPartner = rs.GetValue("IsMarketingPartner", 0) = 1
             objAP.IsDealerShipProgram = rs.GetValue("IsDealerShipProgram", 0) = 1
+            rs.Close()
         End If
     End Sub
 End Module

@@ -50,7 +50,7 @@ Module common_connection
             If Trim(UCase(env)) = "VB.NET" Then
                 getConnectionString = "User ID=" & sql_username & "; Password=" & sql_password & ";Initial Catalog=" & DB_name & ";Data Source=" & sql_datasource_name & ""
             ElseIf Trim(UCase(env)) = "VB" Then
-                If sql_type = "localdb" Then
+                If LCase(sql_type) = "localdb" Then
                     getConnectionString = "Provider=SQLNCLI11;Data Source=(localdb)\mygft;Integrated Security=SSPI;Initial Catalog=" & DB_name
                 Else
                     getConnectionString = "Provider=sqloledb.1;Persist Security Info=true; User id=" & sql_username & ";password=" & sql_password & ";Initial Catalog=" & DB_name & ";data source=" & sql_datasource_name & ""
@@ -99,6 +99,7 @@ Module common_connection
                 iniPath = rs.GetValue("DEPATH") & "\localdata.ini"
             End If
         End If
+        If Not rs Is Nothing Then rs.Close()
 
         If System.IO.File.Exists(iniPath) Then
             If readIniValue(iniPath, "LOCAL", "dsenabled") = "1" Then

@@ -22,7 +22,7 @@ Module ModEncrypt
             For i = 1 To Len(strtext)
                 li_char = Asc(Mid$(strtext, i, 1))
                 li_char = li_char - Asc(Mid$(strpwd, i Mod Len(strpwd) + 1, 1))
-                ls_ret = ls_ret & ChrW((li_char And 255))
+                ls_ret = ls_ret & ChrW(li_char And 255)
             Next i
         Else
             ls_ret = strtext
@@ -44,7 +44,7 @@ Module ModEncrypt
             For i = 1 To Len(strtext)
                 li_char = Asc(Mid$(strtext, i, 1))
                 li_char = li_char + Asc(Mid$(strpwd, i Mod Len(strpwd) + 1, 1))
-                ls_ret = ls_ret & Chr((li_char And 255)).ToString
+                ls_ret = ls_ret & Chr(li_char And 255)
             Next i
         Else
             ls_ret = strtext

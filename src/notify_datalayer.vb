@@ -37,8 +37,7 @@ Public Class notify_datalayer
         End If
         Dim strencrypt As String = Trim(Replace(LicNo, "-", "")) + Trim(ProdCode)
         Dim hashpwd As String = oMd5.DigestStrToHexStr(strencrypt)
-        Dim strReturn As String = urlPath & "/service_index.php?idendity=" & strencrypt & "&eidendity=" & hashpwd & "&pfamily_code=" & ConFamily
-        Return strReturn
+        Return urlPath & "/service_index.php?idendity=" & strencrypt & "&eidendity=" & hashpwd & "&pfamily_code=" & ConFamily
     End Function
     Public Sub writeError(ByVal err_msg As String)
         WriteErrorLog(err_msg, True, "notify_datalayer", "writeError", True)
